@@ -20,7 +20,7 @@ Public Class Form1
     ''' </summary>
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim c = Command.Trim()
-        Dim i = InStrRev(Application.ExecutablePath, "\")
+        Dim i = InStrRev(Application.ExecutablePath, Path.DirectorySeparatorChar)
         ' AppPath is the program folder without a trailing backslash; Tmp.jpg, Tmp.pdf and the
         ' Pdfs folder are placed there.
         AppPath = Strings.Left(Application.ExecutablePath, i - 1)
