@@ -341,7 +341,7 @@ Public Class Form1
             Rv = (x(3) / 100 * Fv)
             Rh = Wh - Lh - Rh
             Rv = Fv - Lv - Rv
-            rect = New Aspose.Pdf.Rectangle(Wh - Lh, Fv - Lv, Wh - Rh, Fv - Rv)
+            rect = New Aspose.Pdf.Rectangle(Lh, Fv - Lv - Rv, Lh + Rh, Fv - Lv)
             p.Pages(i).CropBox = rect
             SaveSetting(MyAppTitle, "Default", KeyName, i & "/" & PageCount)
             Application.DoEvents()

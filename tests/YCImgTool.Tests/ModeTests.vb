@@ -70,4 +70,26 @@ Public Class ModeTests
         Run(Title, notPdf, "x", "Pages", "getpdfpages", "144", "90")
         Assert.Equal({"kept", "kept", "kept"}, {Setting("Pages"), Setting("PdfW"), Setting("PdfH")})
     End Sub
+
+    ''' <summary>Crops a PDF of 600x800-point pages by "10|20|30|40"; returns its output.</summary>
+    Private Function Cut(ByVal pages As Integer) As String
+        Dim output = Path.Combine(Work, "cut.pdf")
+        Run(Title, MakePdf("pages.pdf", Enumerable.Repeat(New Size(600, 800), pages).ToArray()), output, "Prog", "cutpdf", "10|20|30|40")
+        Return output
+    End Function
+
+    <Fact>
+    Public Sub CutPdfCropsEachMarginOfItsOwnSide()
+        Dim output = Cut(2)
+        Assert.Equal("2/2", Setting("Prog"))
+        Assert.Equal(2, Regex.Matches(IO.File.ReadAllText(output), "/CropBox\[ ?60 320 420 640\]").Count)
+        Assert.Equal(Enumerable.Repeat(New Size(360, 320), 2), PdfPages(output))
+    End Sub
+
+    <Fact>
+    Public Sub CutPdfStopsCroppingAfterTenPages()
+        Dim output = Cut(12)
+        Assert.Equal("10/12", Setting("Prog"))
+        Assert.Equal(Enumerable.Repeat(New Size(360, 320), 10).Concat(Enumerable.Repeat(New Size(600, 800), 2)), PdfPages(output))
+    End Sub
 End Class
