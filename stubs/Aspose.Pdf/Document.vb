@@ -131,7 +131,7 @@ Namespace Aspose.Pdf
 
     Public Class Page
         Private ReadOnly Doc As Document
-        Friend ReadOnly Index As Integer
+        Private ReadOnly Index As Integer
 
         Friend Sub New(ByVal doc As Document, ByVal index As Integer)
             Me.Doc = doc
