@@ -6,7 +6,6 @@ Public Class CallerTests
     Private Function Bind(ByVal backPage As String, ByVal toTiff As Boolean) As String
         Dim images = {MakeJpeg("1.jpg", 120, 80), MakeJpeg("2.jpg", 90, 60), MakeJpeg("3.jpg", 200, 100)}
         Dim output = Path.Combine(Work, "bound")
-        Setting("Img", "")
         Dim program = Start(Title, "0", output, "Img", "bindpdf", backPage, "", toTiff.ToString(), "72", "False")
         For Each image In images
             Setting("Img", image)
@@ -38,7 +37,6 @@ Public Class CallerTests
     Public Sub SplitPdfRendersPagesAndTakesBackImages()
         Dim images = Directory.CreateDirectory(Path.Combine(Work, "images")).FullName
         Dim output = Path.Combine(Work, "out.pdf")
-        Setting("Page", "0")
         Dim program = Start(Title, MakePdf("two.pdf", New Size(300, 200), New Size(200, 300)), output, "Page", "splitpdf", images)
         WaitFor(Function() IO.File.Exists(Path.Combine(images, "0002.jpg")), "the pages")
         Assert.Equal(New Size(300, 200), ImageSize(Path.Combine(images, "0001.jpg")))

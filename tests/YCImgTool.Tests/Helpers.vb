@@ -8,6 +8,11 @@ Public MustInherit Class ProgramTest
     Protected Shared ReadOnly ExeFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
     Protected ReadOnly Work As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ycimgtool-" & Guid.NewGuid().ToString("N"))).FullName
 
+    ''' <summary>Each test starts with no registry values left by an earlier one.</summary>
+    Protected Sub New()
+        If GetAllSettings(Title, "Default") IsNot Nothing Then DeleteSetting(Title)
+    End Sub
+
     ''' <summary>Starts the program with the fields joined by tabs, as one argument.</summary>
     Protected Shared Function Start(ParamArray fields() As String) As Process
         Dim args = """" & Path.Combine(ExeFolder, "YCImgTool.exe") & """"

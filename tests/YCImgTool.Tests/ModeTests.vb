@@ -49,7 +49,6 @@ Public Class ModeTests
 
     <Fact>
     Public Sub SplitTiffWalksEveryPage()
-        Setting("PageIndexProg", "0")
         Run(Title, MakeTiff(), Work, "Prog", "splittiff", "none")
         Assert.Equal("3", Setting("PageIndexProg"))
     End Sub
