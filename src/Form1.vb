@@ -259,7 +259,7 @@ Public Class Form1
                 sPDF.Optimize()
                 sPDF.OptimizeResources()
                 Dim sp As MsgBoxResult
-                If Not ToTiff And Not (ToCMYK) Then
+                If Not ToTiff Then
                     Do
                         On Error Resume Next
                         sPDF.Save(OutFile & ".pdf", Aspose.Pdf.SaveFormat.Pdf)
@@ -522,7 +522,7 @@ Public Class Form1
                 s = sr.ReadLine().Trim
                 i = i + 1
                 sd = Math.Round((i * 100) / Pages, 3) & "%"
-                SaveSetting(MyAppTitle, "Default", KeyName, 0)
+                SaveSetting(MyAppTitle, "Default", KeyName, sd)
                 If Dir(s) <> "" Then
                     iii = Image.FromFile(s)
                     If TiffSrc Is Nothing Then
@@ -541,6 +541,7 @@ Public Class Form1
                 End If
                 Application.DoEvents()
             Loop
+            sr.Dispose()
 
             Do
                 Try
@@ -632,10 +633,11 @@ Public Class Form1
                 ' Each page is saved up to four times until the file on disk has a non-zero
                 ' length; an error from a save counts as a failed try.
                 Do
-                    iii = New Bitmap(T)
+                    Dim pg As New Bitmap(T)
                     ' cvt reduces the page to 1 bit per pixel, which the CCITT compressions
                     ' require.
-                    iii = cvt(iii)
+                    iii = cvt(pg)
+                    pg.Dispose()
                     If GetPreImg Then
                         iii.Save(OutPath & "\Tmp.jpg", tifCodecInfo, tifPara)
                         Exit Do
@@ -653,6 +655,7 @@ Public Class Form1
                     iii.Dispose()
                     x = x + 1
                 Loop While x <= 3
+                iii.Dispose()
                 ' In preview mode only the first page is written, to OutPath\Tmp.jpg.
                 If GetPreImg Then
                     Exit For
@@ -682,6 +685,7 @@ Public Class Form1
 
             Dim g As Graphics = Graphics.FromImage(srcBmp)
             g.DrawImageUnscaled(oriBmp, 0, 0)
+            g.Dispose()
         Else
             srcBmp = oriBmp
         End If
@@ -744,6 +748,7 @@ Public Class Form1
         Next
         System.Runtime.InteropServices.Marshal.Copy(destRGBAValues, 0, destBitmapData.Scan0, destLen)
         newBmp.UnlockBits(destBitmapData)
+        If srcBmp IsNot oriBmp Then srcBmp.Dispose()
         Return newBmp
     End Function
     ''' <summary>

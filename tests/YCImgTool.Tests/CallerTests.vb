@@ -3,10 +3,10 @@ Public Class CallerTests
     Inherits ProgramTest
 
     ''' <summary>Hands bindpdf three images of different sizes, one at a time, then "end".</summary>
-    Private Function Bind(ByVal backPage As String, ByVal toTiff As Boolean) As String
+    Private Function Bind(ByVal backPage As String, ByVal toTiff As Boolean, Optional ByVal toCmyk As Boolean = False) As String
         Dim images = {MakeJpeg("1.jpg", 120, 80), MakeJpeg("2.jpg", 90, 60), MakeJpeg("3.jpg", 200, 100)}
         Dim output = Path.Combine(Work, "bound")
-        Dim program = Start(Title, "0", output, "Img", "bindpdf", backPage, "", toTiff.ToString(), "72", "False")
+        Dim program = Start(Title, "0", output, "Img", "bindpdf", backPage, "", toTiff.ToString(), "72", toCmyk.ToString())
         For Each image In images
             Setting("Img", image)
             WaitFor(Function() Setting("Img") = "", "the program to take " & image)
@@ -16,9 +16,11 @@ Public Class CallerTests
         Return output
     End Function
 
-    <Fact>
-    Public Sub BindPdfGivesPagesOfTheFirstImageSize()
-        Assert.Equal(Enumerable.Repeat(New Size(120, 80), 3), PdfPages(Bind("", False) & ".pdf"))
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub BindPdfGivesPagesOfTheFirstImageSize(ByVal toCmyk As Boolean)
+        Assert.Equal(Enumerable.Repeat(New Size(120, 80), 3), PdfPages(Bind("", False, toCmyk) & ".pdf"))
     End Sub
 
     <Fact>
