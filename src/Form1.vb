@@ -27,13 +27,13 @@ Public Class Form1
         If c <> "" Then
             Dim str As String
             str = c
-            Dim tmp() As String
-            tmp = str.Split(vbTab)
-            MyAppTitle = tmp(0)
+            Dim Fields() As String
+            Fields = str.Split(vbTab)
+            MyAppTitle = Fields(0)
             ' A VLDMe value of "1" lifts the ten-page limit in the page loops.
             MyVLD = GetSetting(MyAppTitle, "Default", "VLDMe") = "1"
-            sFile = tmp(1)
-            OutFile = tmp(2)
+            sFile = Fields(1)
+            OutFile = Fields(2)
             ' The "unicode" mode rewrites sFile in place from the system ANSI code page to UTF-16
             ' and ends without reading further fields.
             If OutFile = "unicode" Then
@@ -50,8 +50,8 @@ Public Class Form1
                 sr = Nothing
                 End
             End If
-            KeyName = tmp(3)
-            Who = tmp(4).ToLower
+            KeyName = Fields(3)
+            Who = Fields(4).ToLower
 
 
             Dim CompParam As String
@@ -63,14 +63,14 @@ Public Class Form1
             ' leaves the variable at 0 or empty instead of stopping. Field 5 is read both as
             ' ImagesFold/CompParam and as TotalImages, field 6 as both TPages and Quality.
             On Error Resume Next
-            CompParam = tmp(5).Trim
+            CompParam = Fields(5).Trim
             ImagesFold = CompParam
             TotalImages = CInt(CompParam)
             On Error Resume Next
-            TPages = CInt(tmp(6))
+            TPages = CInt(Fields(6))
             Quality = TPages
             On Error Resume Next
-            Dim DPI = CInt(tmp(7))
+            Dim DPI = CInt(Fields(7))
             ' InStr tests for a substring, so the first branch whose word appears in the mode
             ' wins.
             If Who = "bindpdf" Then
@@ -83,12 +83,12 @@ Public Class Form1
 
                 ' For bindpdf the source field carries Mode, and fields 5 to 9 are back page,
                 ' header text, ToTiff, DPI and ToCMYK.
-                Mode = CInt(tmp(1))
-                BackPage = tmp(5)
-                HeaderText = tmp(6)
-                ToTiff = CBool(tmp(7))
-                ToDpi = CInt(tmp(8))
-                ToCMYK = CBool(tmp(9))
+                Mode = CInt(Fields(1))
+                BackPage = Fields(5)
+                HeaderText = Fields(6)
+                ToTiff = CBool(Fields(7))
+                ToDpi = CInt(Fields(8))
+                ToCMYK = CBool(Fields(9))
                 BindPdf(Mode, MyAppTitle, KeyName, OutFile, BackPage, HeaderText, ToTiff, ToDpi, ToCMYK)
             ElseIf InStr(Who, "splitpdf") Then
                 SplitAndCutPdf(sFile, OutFile, ImagesFold)
@@ -494,7 +494,7 @@ Public Class Form1
     ''' </summary>
     Private Function SaveAsTiff(ByVal sFile As String, ByVal OutFile As String, ByVal Pages As Integer, Optional ByVal CompParam As String = "none") As Integer
         CompParam = LCase(CompParam)
-        Dim iii As Image
+        Dim img As Image
 
         Using tifPara As New System.Drawing.Imaging.EncoderParameters(1)
             Dim tifCodecInfo As ImageCodecInfo = GetTiffCodec()
@@ -524,20 +524,20 @@ Public Class Form1
                 sd = Math.Round((i * 100) / Pages, 3) & "%"
                 SaveSetting(MyAppTitle, "Default", KeyName, sd)
                 If Dir(s) <> "" Then
-                    iii = Image.FromFile(s)
+                    img = Image.FromFile(s)
                     If TiffSrc Is Nothing Then
-                        ' The first image is cloned so iii can be disposed, releasing the lock
+                        ' The first image is cloned so img can be disposed, releasing the lock
                         ' Image.FromFile keeps on its file; later images are added as extra
                         ' frames, and a frame that fails is left out.
-                        TiffSrc = iii.Clone
+                        TiffSrc = img.Clone
                     Else
                         Try
-                            TiffSrc.SaveAdd(iii, tifPara)
+                            TiffSrc.SaveAdd(img, tifPara)
                         Catch ex As Exception
 
                         End Try
                     End If
-                    iii.Dispose()
+                    img.Dispose()
                 End If
                 Application.DoEvents()
             Loop
@@ -628,7 +628,7 @@ Public Class Form1
             For PageIndex = 0 To T.GetFrameCount(FrameDimension.Page) - 1
                 SaveSetting(MyAppTitle, "Default", "PageIndexProg", PageIndex + 1)
                 T.SelectActiveFrame(FrameDimension.Page, PageIndex)
-                Dim iii As Bitmap
+                Dim img As Bitmap
                 x = 0
                 ' Each page is saved up to four times until the file on disk has a non-zero
                 ' length; an error from a save counts as a failed try.
@@ -636,14 +636,14 @@ Public Class Form1
                     Dim pg As New Bitmap(T)
                     ' cvt reduces the page to 1 bit per pixel, which the CCITT compressions
                     ' require.
-                    iii = cvt(pg)
+                    img = cvt(pg)
                     pg.Dispose()
                     If GetPreImg Then
-                        iii.Save(OutPath & "\Tmp.jpg", tifCodecInfo, tifPara)
+                        img.Save(OutPath & "\Tmp.jpg", tifCodecInfo, tifPara)
                         Exit Do
                     Else
                         Try
-                            iii.Save(OutPath & "\" & Format(PageIndex + 1, "0000") & ".jpg", tifCodecInfo, tifPara)
+                            img.Save(OutPath & "\" & Format(PageIndex + 1, "0000") & ".jpg", tifCodecInfo, tifPara)
                             iSize = 0
                             iSize = FileLen(OutPath & "\" & Format(PageIndex + 1, "0000") & ".jpg")
                             If iSize > 0 Then
@@ -652,10 +652,10 @@ Public Class Form1
                         Catch
                         End Try
                     End If
-                    iii.Dispose()
+                    img.Dispose()
                     x = x + 1
                 Loop While x <= 3
-                iii.Dispose()
+                img.Dispose()
                 ' In preview mode only the first page is written, to OutPath\Tmp.jpg.
                 If GetPreImg Then
                     Exit For
