@@ -55,22 +55,22 @@ Public Class Form1
 
 
             Dim CompParam As String
-            Dim TotalImages As Integer
+            Dim RenderDpi As Integer
             Dim TPages As Integer
             Dim Quality As Integer
 
             ' From here errors are ignored, so a shorter argument list or a non-numeric field
             ' leaves the variable at 0 or empty instead of stopping. Field 5 is read both as
-            ' ImagesFold/CompParam and as TotalImages, field 6 as both TPages and Quality.
+            ' ImagesFold/CompParam and as RenderDpi, field 6 as both TPages and Quality.
             On Error Resume Next
             CompParam = Fields(5).Trim
             ImagesFold = CompParam
-            TotalImages = CInt(CompParam)
+            RenderDpi = CInt(CompParam)
             On Error Resume Next
             TPages = CInt(Fields(6))
             Quality = TPages
             On Error Resume Next
-            Dim DPI = CInt(Fields(7))
+            Dim PageCount = CInt(Fields(7))
             ' InStr tests for a substring, so the first branch whose word appears in the mode
             ' wins.
             If Who = "bindpdf" Then
@@ -101,7 +101,7 @@ Public Class Form1
             ElseIf InStr(Who, "cutpdf") Then
                 CutPdf(sFile, OutFile, CompParam)
             ElseIf InStr(Who, "maketif") Then
-                MakeTiff(sFile, OutFile, TPages, CompParam, DPI)
+                MakeTiff(sFile, OutFile, TPages, CompParam, PageCount)
             ElseIf InStr(Who, "gettiffpages") Then
                 ' The value is set to 0 first so it reads 0 until the count is known.
                 SaveSetting(MyAppTitle, "Default", KeyName, 0)
@@ -113,7 +113,7 @@ Public Class Form1
             ElseIf InStr(Who, "getpdfpages") Then
                 Dim res As Aspose.Pdf.Devices.Resolution
                 ' For getpdfpages field 5 is the render resolution and field 6 the JPEG quality.
-                res = New Aspose.Pdf.Devices.Resolution(TotalImages)
+                res = New Aspose.Pdf.Devices.Resolution(RenderDpi)
                 Dim jpeg As New Aspose.Pdf.Devices.JpegDevice(res, Quality)
                 Dim tmpPdf As Aspose.Pdf.Document
                 Dim w, h As Long
@@ -393,10 +393,10 @@ Public Class Form1
 
     End Function
     ''' <summary>
-    ''' Here TotalImages is the digit count of the image file names and TPages the number of pages;
+    ''' NameDigits is the digit count of the image file names and TPages the number of pages;
     ''' Form1_Load passes fields 6 and 7 for them.
     ''' </summary>
-    Private Function MakeTiff(ByVal InFold As String, ByVal OutFile As String, ByVal TotalImages As Integer, ByVal Comp As String, ByVal TPages As Integer)
+    Private Function MakeTiff(ByVal InFold As String, ByVal OutFile As String, ByVal NameDigits As Integer, ByVal Comp As String, ByVal TPages As Integer)
         Dim sPdf As New Aspose.Pdf.Document
         Dim convert As Aspose.Pdf.Facades.PdfConverter
         convert = New Aspose.Pdf.Facades.PdfConverter
@@ -414,10 +414,10 @@ Public Class Form1
                 Application.DoEvents()
             Loop While n > tp
             On Error Resume Next
-            ' With TotalImages = 4 and n = 7 the name becomes 0007.jpg.
+            ' With NameDigits = 4 and n = 7 the name becomes 0007.jpg.
             str = "00000000000000000000000000" & n
             On Error Resume Next
-            str = Strings.Right(str, TotalImages)
+            str = Strings.Right(str, NameDigits)
             On Error Resume Next
             sPdf.Pages.Add()
             On Error Resume Next
