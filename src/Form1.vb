@@ -25,10 +25,8 @@ Public Class Form1
         ' Pdfs folder are placed there.
         AppPath = Strings.Left(Application.ExecutablePath, i - 1)
         If c <> "" Then
-            Dim str As String
-            str = c
             Dim Fields() As String
-            Fields = str.Split(vbTab)
+            Fields = c.Split(vbTab)
             MyAppTitle = Fields(0)
             ' A VLDMe value of "1" lifts the ten-page limit in the page loops.
             MyVLD = GetSetting(MyAppTitle, "Default", "VLDMe") = "1"
@@ -47,7 +45,6 @@ Public Class Form1
                 sw.Flush()
                 sw.Dispose()
                 sw = Nothing
-                sr = Nothing
                 End
             End If
             KeyName = Fields(3)
@@ -122,7 +119,7 @@ Public Class Form1
                 ' The On Error statement above clears Err, so this check sees only the result of
                 ' opening the document.
                 If Err.Number = 0 Then
-                    TPages = CInt(tmpPdf.Pages.Count)
+                    TPages = tmpPdf.Pages.Count
                     SaveSetting(MyAppTitle, "Default", KeyName, TPages)
                     w = tmpPdf.Pages(1).Rect.Width
                     h = tmpPdf.Pages(1).Rect.Height
@@ -209,7 +206,7 @@ Public Class Form1
                             End If
                             tmppdf.Pages(Index).SetPageSize(Width, Height)
                             ImgStamp.SetStampId(Index)
-                            tmppdf.Pages(Index).addstamp(ImgStamp)
+                            tmppdf.Pages(Index).AddStamp(ImgStamp)
                             ImgStamp = Nothing
                             If ((Not HeaderText = "") And 0) Then
                                 Dim txt As Aspose.Pdf.TextStamp
@@ -318,9 +315,7 @@ Public Class Form1
         Dim x() As String
         Dim p As Aspose.Pdf.Document
         p = New Aspose.Pdf.Document(sFile)
-        Dim f As String
-        f = Param
-        x = f.Split("|")
+        x = Param.Split("|")
         Dim Fv As Integer
         Dim i As Integer
         Dim PageCount As Integer
@@ -569,10 +564,8 @@ Public Class Form1
         Using tifPara As New System.Drawing.Imaging.EncoderParameters(1)
             Dim tifCodecInfo As ImageCodecInfo = GetTiffCodec()
             tifPara.Param(0) = New System.Drawing.Imaging.EncoderParameter(Encoder.Compression, System.Drawing.Imaging.EncoderValue.CompressionLZW)
-            Dim s As String
             Dim Pages As Integer
             Dim T As Image
-            s = System.IO.Path.GetFileNameWithoutExtension(sFile)
             Try
                 T = Image.FromFile(sFile)
                 Pages = T.GetFrameCount(FrameDimension.Page)
@@ -611,11 +604,8 @@ Public Class Form1
                 Case "none"
                     tifPara.Param(0) = New System.Drawing.Imaging.EncoderParameter(Encoder.Compression, System.Drawing.Imaging.EncoderValue.CompressionNone)
             End Select
-            Dim [oF] As String, iSize As Double
-            Dim s As String
-            [oF] = System.IO.Path.GetFileNameWithoutExtension(sFile)
+            Dim iSize As Double
             Dim T As Image = Nothing
-            s = MyAppTitle
             If GetPreImg Then
                 T = TifImg
             Else
@@ -690,7 +680,7 @@ Public Class Form1
             srcBmp = oriBmp
         End If
 
-        srcBitmapData = srcBmp.LockBits(New Rectangle(0, 0, srcBmp.Width, srcBmp.Height), ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+        srcBitmapData = srcBmp.LockBits(New Rectangle(0, 0, srcBmp.Width, srcBmp.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
 
         Dim srcLen As Integer = srcBitmapData.Stride * srcBitmapData.Height
         Dim srcRGBAValues As Byte() = New Byte(srcLen - 1) {}
@@ -698,7 +688,7 @@ Public Class Form1
         System.Runtime.InteropServices.Marshal.Copy(srcBitmapData.Scan0, srcRGBAValues, 0, srcLen)
         srcBmp.UnlockBits(srcBitmapData)
         newBmp = New Bitmap(srcBmp.Width, srcBmp.Height, PixelFormat.Format1bppIndexed)
-        destBitmapData = newBmp.LockBits(New Rectangle(0, 0, newBmp.Width, newBmp.Height), ImageLockMode.[WriteOnly], PixelFormat.Format1bppIndexed)
+        destBitmapData = newBmp.LockBits(New Rectangle(0, 0, newBmp.Width, newBmp.Height), ImageLockMode.WriteOnly, PixelFormat.Format1bppIndexed)
 
         '新图的大小
         Dim destLen As Integer = destBitmapData.Stride * destBitmapData.Height
@@ -721,7 +711,7 @@ Public Class Form1
                 ' 32bpp ARGB; alpha is skipped. A sum above 500 of a possible 765 sets the bit,
                 ' which is white in the default 1bpp palette: (200,170,140) sums to 510 and turns
                 ' white, (160,160,160) sums to 480 and stays black.
-                gray = Integer.Parse(srcRGBAValues(srcIndex)) + Integer.Parse(srcRGBAValues(srcIndex + 1)) + Integer.Parse(srcRGBAValues(srcIndex + 2))
+                gray = CInt(srcRGBAValues(srcIndex)) + CInt(srcRGBAValues(srcIndex + 1)) + CInt(srcRGBAValues(srcIndex + 2))
                 '注意第一，二，三个数组是蓝绿红 后面保留做阿尔法值
                 If gray > 500 Then
                     temp += CByte(threshold)
@@ -755,7 +745,6 @@ Public Class Form1
     ''' Returns Nothing when no installed encoder is described as "TIFF".
     ''' </summary>
     Private Shared Function GetTiffCodec() As ImageCodecInfo
-        Dim tifCodecInfo As ImageCodecInfo = Nothing
         Dim CodecInfos As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
         Dim CodecInfo As ImageCodecInfo
         For Each CodecInfo In CodecInfos
@@ -763,7 +752,7 @@ Public Class Form1
                 Return CodecInfo
             End If
         Next
-        Return tifCodecInfo
+        Return Nothing
     End Function
 
     ''' <summary>
